@@ -983,13 +983,12 @@ Public Class PictureButton
     Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
     End Sub
 
-    Protected Sub OnMouseEnter(ByVal e As MouseEventArgs)
-        OnMouseDown(e)
+    Protected Overrides Sub OnMouseEnter(ByVal e As EventArgs)
+        OnMouseDown(Nothing)
     End Sub
 
-    Protected Sub OnMouseLeave(ByVal e As MouseEventArgs)
-        MessageBox.Show("Left!")
-        OnMouseUp(e)
+    Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
+        OnMouseUp(Nothing)
     End Sub
 
     Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
