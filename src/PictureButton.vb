@@ -621,13 +621,13 @@ Public Class PictureButton
         Dim fore As New SolidBrush(Me.ForeColor)
         Dim foreSelected As New SolidBrush(Me.ForeColorWhenSelected)
         Dim forePush As New SolidBrush(m_ForeColorWhenPushed)
-        Dim fntText As Font
+        Dim fntText As Font = Nothing
         Dim iTextX As Integer = 0
         Dim iTextY As Integer = 0
         Dim iTextWidth As Integer = 0
         Dim iTextHeight As Integer = 0
         Dim dimTextMetrics As System.Drawing.SizeF
-        Dim pnLocalOutline As System.Drawing.Pen
+        Dim pnLocalOutline As System.Drawing.Pen = Nothing
 
         Me.SuspendLayout()
 
@@ -679,22 +679,29 @@ Public Class PictureButton
         End Select
 
         'draw linked pic..
-        If Not LinkedControl Is Nothing Then
+        If Not LinkedControl Is Nothing AndAlso Not LinkedControl.Image Is Nothing Then
             fLinkedImage = LinkedControl.Image
+            'where the picture box shows its image, in the picture box's own coordinates...
             Select Case LinkedControl.SizeMode
-                Case PictureBoxSizeMode.AutoSize
+                Case PictureBoxSizeMode.AutoSize, PictureBoxSizeMode.Normal
+                    drawRect = New Rectangle(0, 0, fLinkedImage.Width, fLinkedImage.Height)
                 Case PictureBoxSizeMode.CenterImage
-                Case PictureBoxSizeMode.Normal
-                    drawRect = New Rectangle(0, 0, Me.Width, Me.Height)
+                    drawRect = New Rectangle((LinkedControl.Width - fLinkedImage.Width) \ 2, (LinkedControl.Height - fLinkedImage.Height) \ 2, fLinkedImage.Width, fLinkedImage.Height)
                 Case PictureBoxSizeMode.StretchImage
+                    drawRect = New Rectangle(0, 0, LinkedControl.Width, LinkedControl.Height)
+                Case PictureBoxSizeMode.Zoom
+                    dRatio = Math.Min(LinkedControl.Width / fLinkedImage.Width, LinkedControl.Height / fLinkedImage.Height)
+                    drawRect.Size = New Size(fLinkedImage.Width * dRatio, fLinkedImage.Height * dRatio)
+                    drawRect.Location = New Point((LinkedControl.Width - drawRect.Width) \ 2, (LinkedControl.Height - drawRect.Height) \ 2)
             End Select
-            ' The source rectangle starts at this control's position minus the picture box's,
-            ' so the part of the linked image lying under the button shows through. Left and
-            ' Top are relative to each control's parent, so the two only line up when they
-            ' share one. Example: a button at Left 50 over a picture box at Left 20 takes the
-            ' source from x 30. The colour key is set later, so it never applies to this
+            ' The image is moved by the picture box's position minus this control's, so the
+            ' part of the linked image lying under the button shows through. Left and Top are
+            ' relative to each control's parent, so the two only line up when they share one.
+            ' Example: a button at Left 50 over a picture box at Left 20 in Normal mode shows
+            ' the image from x 30. The colour key is set later, so it never applies to this
             ' image.
-            fGraphics.DrawImage(fLinkedImage, drawRect, Me.Left - LinkedControl.Left, Me.Top - LinkedControl.Top, Me.Width, Me.Height, Drawing.GraphicsUnit.Pixel, iaAttributes)
+            drawRect.Offset(LinkedControl.Left - Me.Left, LinkedControl.Top - Me.Top)
+            fGraphics.DrawImage(fLinkedImage, drawRect, 0, 0, fLinkedImage.Width, fLinkedImage.Height, Drawing.GraphicsUnit.Pixel, iaAttributes)
 
         End If
 
@@ -766,26 +773,24 @@ Public Class PictureButton
                 Case ImageAlignment.Fit
                     aotw = Me.Width - oImageYOffsets
                     aoth = Me.Height - oImageXOffsets
-                    aoih = fImage.Height + oImageXOffsets
-                    aoiw = fImage.Width + oImageYOffsets
+                    aoih = fImage.Height
+                    aoiw = fImage.Width
                     If aoih > aoth Or aoiw > aotw Then
-                        ' The ratio is taken from the size with the margins added, not from
-                        ' the raw image size.
                         dRatio = aoih / aoiw
                         Select Case True
                             Case aoih > aoth And aoiw > aotw
                                 Select Case True
-                                    ' When both sides overflow, the narrower side of the space
-                                    ' sets the scale.
-                                    Case aoth > aotw
+                                    ' When both sides overflow, the side that overflows most
+                                    ' sets the scale, so the other side fits too.
+                                    Case dRatio < aoth / aotw
                                         aoiw = aotw
                                         aoih = aoiw * dRatio
-                                    Case aotw > aoth
+                                    Case dRatio > aoth / aotw
                                         aoih = aoth
                                         aoiw = aoih / dRatio
-                                    ' With a square space both sides are filled, so the
-                                    ' image's aspect ratio is not kept in this case.
-                                    Case aotw = aoth
+                                    ' With an image of the space's shape both sides are
+                                    ' filled.
+                                    Case Else
                                         aoiw = aotw
                                         aoih = aoth
                                 End Select
@@ -941,11 +946,12 @@ Public Class PictureButton
             End Select
 
             ' Text is drawn last, so it lies over the image, icon and outline. While pushed it
-            ' takes ForeColorWhenPushed; otherwise it takes ForeColor.
+            ' takes ForeColorWhenPushed, while selected ForeColorWhenSelected, otherwise
+            ' ForeColor. A colour left unset falls through to the next case.
             Select Case True
-                Case bPushed And Not forePush Is Nothing
+                Case bPushed And ForeColorWhenPushed <> Nothing
                     fGraphics.DrawString(Me.Text, fntText, forePush, iTextX + drawX, iTextY + drawY)
-                Case Not bPushed Or foreSelected Is Nothing
+                Case Not SelectedState Or ForeColorWhenSelected = Nothing
                     fGraphics.DrawString(Me.Text, fntText, fore, iTextX + drawX, iTextY + drawY)
                 Case Else
                     fGraphics.DrawString(Me.Text, fntText, foreSelected, iTextX + drawX, iTextY + drawY)
@@ -957,6 +963,13 @@ Public Class PictureButton
         pe.Graphics.DrawImage(m_bmpOffscreen, 0, 0)
         fGraphics.Dispose()
         m_bmpOffscreen.Dispose()
+        fBackground.Dispose()
+        fore.Dispose()
+        foreSelected.Dispose()
+        forePush.Dispose()
+        iaAttributes.Dispose()
+        If Not fntText Is Nothing Then fntText.Dispose()
+        If Not pnLocalOutline Is Nothing Then pnLocalOutline.Dispose()
 
         Me.ResumeLayout()
 

@@ -100,6 +100,17 @@ Public Class PictureButtonTests
         Assert.Equal(Rectangle.Empty, Box(bmp, Color.Blue))
         Assert.NotEqual(Rectangle.Empty, Box(bmp, Color.Black))
 
+        b.ForeColorWhenSelected = Color.Blue
+        b.SelectedState = True
+        Assert.NotEqual(Rectangle.Empty, Box(Paint(b), Color.Blue))
+        ' Pushed with no ForeColorWhenPushed: the caption keeps the colour of the state beneath.
+        b.ForeColorWhenPushed = Nothing
+        b.Send(WM_LBUTTONDOWN)
+        Assert.NotEqual(Rectangle.Empty, Box(Paint(b), Color.Blue))
+        b.SelectedState = False
+        Assert.NotEqual(Rectangle.Empty, Box(Paint(b), Color.Black))
+        b.Send(WM_LBUTTONUP)
+
         b.Enabled = False
         Assert.Equal(New Rectangle(20, 10, 20, 20), Box(Paint(b), Color.Magenta))
     End Sub
@@ -197,6 +208,16 @@ Public Class PictureButtonTests
         Dim bmp = Paint(b)
         Assert.Equal(Rgb(Color.FromArgb(30, 20, 0)), Rgb(bmp.GetPixel(0, 0)))
         Assert.Equal(Rgb(Color.FromArgb(35, 27, 0)), Rgb(bmp.GetPixel(5, 7)))
+
+        ' Stretched to twice its size, the box shows image pixel (17, 13) under the button's (5, 7).
+        box.SizeMode = PictureBoxSizeMode.StretchImage
+        box.Size = New Size(200, 160)
+        Dim p = Paint(b).GetPixel(5, 7)
+        Assert.InRange(CInt(p.R), 16, 18)
+        Assert.InRange(CInt(p.G), 12, 14)
+
+        box.Image = Nothing
+        Assert.Equal(Rgb(Color.White), Rgb(Paint(b).GetPixel(5, 7)))
     End Sub
 
     <Fact>
@@ -232,14 +253,15 @@ Public Class PictureButtonTests
     End Sub
 
     <Fact>
-    Public Sub FitShrinksByTheNarrowerSideAndPlacesInsideTheMargins()
+    Public Sub FitShrinksKeepingTheAspectAndPlacesInsideTheMargins()
         Dim cases = {
             (New Size(100, 60), New Size(150, 40), 0, New Rectangle(0, 17, 100, 27)),
             (New Size(100, 60), New Size(40, 90), 0, New Rectangle(37, 0, 27, 60)),
             (New Size(100, 60), New Size(200, 150), 0, New Rectangle(10, 0, 80, 60)),
             (New Size(60, 100), New Size(150, 200), 0, New Rectangle(0, 10, 60, 80)),
-            (New Size(60, 60), New Size(120, 80), 0, New Rectangle(0, 0, 60, 60)),
-            (New Size(100, 60), New Size(40, 20), 10, New Rectangle(20, 10, 60, 40))}
+            (New Size(100, 60), New Size(300, 120), 0, New Rectangle(0, 10, 100, 40)),
+            (New Size(60, 60), New Size(120, 80), 0, New Rectangle(0, 10, 60, 40)),
+            (New Size(100, 60), New Size(40, 20), 10, New Rectangle(30, 20, 40, 20))}
         For Each c In cases
             Dim b = NewButton(c.Item1.Width, c.Item1.Height)
             b.Image = Solid(c.Item2.Width, c.Item2.Height, Color.Red)
