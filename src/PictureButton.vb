@@ -724,10 +724,8 @@ Public Class PictureButton
             Dim aotw As Object = Me.Width
             Dim aoih As Object = fImage.Height
             Dim aoiw As Object = fImage.Width
-            ' This holds left plus right margins and is set against widths. The next line
-            ' holds top plus bottom and is set against heights.
-            Dim oImageYOffsets As Object = Me.m_ImageMarginRight + Me.m_ImageMarginLeft
-            Dim oImageXOffsets As Object = Me.m_ImageMarginBottom + Me.m_ImageMarginTop
+            Dim oImageXOffsets As Object = Me.m_ImageMarginRight + Me.m_ImageMarginLeft
+            Dim oImageYOffsets As Object = Me.m_ImageMarginBottom + Me.m_ImageMarginTop
 
             Select Case Me.ImageAlign
                 ' Left and top positions sit 1 pixel in, right ones 2 pixels in, and bottom
@@ -771,8 +769,8 @@ Public Class PictureButton
                 ' so the width becomes 100 and the height 100 * 40 / 150 = 26.67, drawn as 27.
                 ' The top is iy = (60 - 26.67) / 2, stored as 17.
                 Case ImageAlignment.Fit
-                    aotw = Me.Width - oImageYOffsets
-                    aoth = Me.Height - oImageXOffsets
+                    aotw = Me.Width - oImageXOffsets
+                    aoth = Me.Height - oImageYOffsets
                     aoih = fImage.Height
                     aoiw = fImage.Width
                     If aoih > aoth Or aoiw > aotw Then
@@ -830,8 +828,6 @@ Public Class PictureButton
             Dim aotw As Object = Me.Width
             Dim aoih As Object = Icon.Height
             Dim aoiw As Object = Icon.Width
-            Dim oImageYOffsets As Object = Me.m_ImageMarginRight + Me.m_ImageMarginLeft
-            Dim oImageXOffsets As Object = Me.m_ImageMarginBottom + Me.m_ImageMarginTop
 
             Select Case Me.IconAlign
                 Case IconAlignment.TopLeft
