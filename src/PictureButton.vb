@@ -599,7 +599,6 @@ Public Class PictureButton
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal pe As System.Windows.Forms.PaintEventArgs)
 
-        Dim aw = True
         Dim fBackground As New SolidBrush(Me.BackColor)
         Dim fImage As Image = Nothing
         Dim fLinkedImage As Image = Nothing
@@ -711,7 +710,7 @@ Public Class PictureButton
             Case False
                 drawX = 0
                 drawY = 0
-            Case aw
+            Case True
                 drawX = Me.ImagePressedOffsetX
                 drawY = Me.ImagePressedOffsetY
         End Select
