@@ -599,7 +599,6 @@ Public Class PictureButton
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal pe As System.Windows.Forms.PaintEventArgs)
 
-        Dim fBackground As New SolidBrush(Me.BackColor)
         Dim fImage As Image = Nothing
         Dim fLinkedImage As Image = Nothing
 
@@ -902,7 +901,6 @@ Public Class PictureButton
             ' sizes are rounded when stored in the Integers.
             dimTextMetrics = grfx.MeasureString(Me.Text, fntText)
             iTextWidth = dimTextMetrics.Width
-            dimTextMetrics = grfx.MeasureString(Me.Text, fntText)
             iTextHeight = dimTextMetrics.Height
 
             Select Case Me.TextAlign
@@ -958,7 +956,6 @@ Public Class PictureButton
         pe.Graphics.DrawImage(m_bmpOffscreen, 0, 0)
         fGraphics.Dispose()
         m_bmpOffscreen.Dispose()
-        fBackground.Dispose()
         fore.Dispose()
         foreSelected.Dispose()
         forePush.Dispose()
